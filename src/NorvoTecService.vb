@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports System.Management
-Imports System.Runtime.CompilerServices
 Imports System.Threading
 Imports System.Threading.Thread
 Imports System.IO.Pipes
@@ -65,18 +64,16 @@ Public Class NorvoTecService
             ' The pipe is polled while the counter is nonzero. Values of 1000 or more are never
             ' decremented, so polling runs without limit. Lower values count down once per pass,
             ' and polling stops at zero.
-            If (NamePipeTimeout > 0 _
-                Or NamePipeTimeout >= 1000) Then
+            If (NamePipeTimeout > 0) Then
                 If (NamePipeTimeout < 1000) Then
                     NamePipeTimeout -= 1
                 End If
-                Dim pipeClient As NamedPipeClientStream = New NamedPipeClientStream(".", "NorvoTecPipe", PipeDirection.InOut, PipeOptions.Asynchronous)
+                Dim pipeClient As New NamedPipeClientStream(".", "NorvoTecPipe", PipeDirection.InOut, PipeOptions.Asynchronous)
                 Try
                     ' Waits at most 20 ms for the helper. If no server is listening, the timeout
                     ' exception is caught and the pass goes on without a signal.
                     pipeClient.Connect(20)
                     Dim idx As Byte = pipeClient.ReadByte
-                    nIndex = 0
                     ' Byte 8 is the helper's signal and is answered with 0. Any other byte is
                     ' answered with &HFF. An end-of-stream -1 does not fit a Byte, so it throws
                     ' and is caught.
@@ -118,7 +115,7 @@ Public Class NorvoTecService
                 Try
                     ' Only the call matters, and the result is not used. Failures are swallowed so
                     ' the loop keeps running.
-                    Dim RetParam As ManagementBaseObject = classInstance.InvokeMethod("SystemInfo", Nothing, Nothing).GetPropertyValue("BiosInfo")
+                    classInstance.InvokeMethod("SystemInfo", Nothing, Nothing).GetPropertyValue("BiosInfo")
                 Catch ex As Exception
                 End Try
             End If
