@@ -59,7 +59,7 @@ Public Class NorvoTecService
 
     Private Sub ServiceNamedPipeThread(ByVal state As Object)
         While (stopping = False)
-            Dim nIndex As Byte
+            Dim reply As Byte
             Dim Reason As UInt32 = 0
             ' The pipe is polled while the counter is nonzero. Values of 1000 or more are never
             ' decremented, so polling runs without limit. Lower values count down once per pass,
@@ -73,20 +73,20 @@ Public Class NorvoTecService
                     ' Waits at most 20 ms for the helper. If no server is listening, the timeout
                     ' exception is caught and the pass goes on without a signal.
                     pipeClient.Connect(20)
-                    Dim idx As Byte = pipeClient.ReadByte
+                    Dim request As Byte = pipeClient.ReadByte
                     ' Byte 8 is the helper's signal and is answered with 0. Any other byte is
                     ' answered with &HFF. An end-of-stream -1 does not fit a Byte, so it throws
                     ' and is caught.
-                    If (idx = 8) Then
+                    If (request = 8) Then
                         NamePipeTimeout = &H0
                         SessionChange = False
                         ResumeSystem = False
                         Reason = 1
-                        nIndex = &H0
+                        reply = &H0
                     Else
-                        nIndex = &HFF
+                        reply = &HFF
                     End If
-                    pipeClient.WriteByte(nIndex)
+                    pipeClient.WriteByte(reply)
                 Catch ex As Exception
                 Finally
                     If pipeClient IsNot Nothing Then
